@@ -706,7 +706,7 @@ Public Class SelravioSSL
         Err.Clear()
     End Sub
 
-    Private Sub ListenThread(Optional ByVal NoSSL As Boolean = False)
+    Private Sub ListenThread()
         Dim inClientSocket As TcpClient
         Dim BypassIPCheck As Boolean
         Dim IPisBlackedOut As Boolean
@@ -723,7 +723,6 @@ Public Class SelravioSSL
             BypassIPCheck = True
             clientIP = ""
 
-            If (NoSSL = True) Then _noSSL = True
             If (_cert Is Nothing And NO_SSL = False) Then _cert = Certificate()
 
             Err.Clear()
@@ -3365,6 +3364,16 @@ outstanding:
                 Return cValue
             End Get
         End Property
+        ''' <summary>
+        ''' The Content-Length of the HTTP header in theBuffer, with HeaderLength set to where the
+        ''' body starts; HeaderLength stays 0 where the header has no end.
+        ''' </summary>
+        Private Function ExtractContentLength(ByVal theBuffer As String, ByRef HeaderLength As Long) As Long
+            On Error Resume Next
+            HeaderLength = InStr(theBuffer, vbCrLf & vbCrLf)
+            If (HeaderLength > 0) Then HeaderLength = HeaderLength + 3
+            Return ContentLength(theBuffer)
+        End Function
         Private ReadOnly Property Seperator(ByVal theBuffer As String) As String
             Get
                 On Error Resume Next
