@@ -184,7 +184,6 @@ Public Class SelravioSSL
     Private Sub ListenAsync(ByVal ar As IAsyncResult)
 
         Dim listener As TcpListener = CType(ar.AsyncState, TcpListener)
-        Dim client As TcpClient = listener.EndAcceptTcpClient(ar)
 
         Dim ClientThread As Thread = Nothing
         Dim IPEndPoint As Net.IPEndPoint
@@ -193,6 +192,7 @@ Public Class SelravioSSL
         Dim ClientHandler As SelravioSSL.handleClient
 
         Try
+            Dim client As TcpClient = listener.EndAcceptTcpClient(ar)
 
             Dim IPisBlackedOut As Boolean = False
 
@@ -580,7 +580,7 @@ Public Class SelravioSSL
                 CertificateHashOrSerial = ""
             End If
 
-            If (SelravioSettings("ListenLocalHostOnly") = "1") Then ListenLocalHostOnly = True
+            If (SelravioSettings("ListenLocalHostOnly") = "1") Then LocalHostOnly = True
 
             If (TargetHost = "") Then
                 TheListen = SelravioSettings("Targethost")
@@ -3254,7 +3254,7 @@ outstanding:
 
                                     End If
 
-                                    If (ClientSocket.Connected = False Or TargetSocket.Connected = False) Then errDesc = "socket closed" : Array.Resize(dummyBuf, 0) : Array.Resize(OutputBuffer, 0) : Exit While
+                                    If (ClientSocket.Connected = False Or (_SwallowTraffic = False AndAlso TargetSocket.Connected = False)) Then errDesc = "socket closed" : Array.Resize(dummyBuf, 0) : Array.Resize(OutputBuffer, 0) : Exit While
 
 
                                     If (chunk.Length > 0) Then
@@ -3269,7 +3269,7 @@ outstanding:
                                         Exit While
                                     End If
 
-                                    If (ClientSocket.Connected = False Or TargetSocket.Connected = False) Then errDesc = "socket closed" : Array.Resize(dummyBuf, 0) : Array.Resize(OutputBuffer, 0) : Exit While
+                                    If (ClientSocket.Connected = False Or (_SwallowTraffic = False AndAlso TargetSocket.Connected = False)) Then errDesc = "socket closed" : Array.Resize(dummyBuf, 0) : Array.Resize(OutputBuffer, 0) : Exit While
                                     If (dummyBuf.Length > 0) Then
                                         Array.Copy(OutputBuffer, count, dummyBuf, 0, dummyBuf.Length)
                                         OutputBuffer = dummyBuf

@@ -12,11 +12,13 @@ Imports Xunit
 
 ''' <summary>
 ''' A certificate with its private key in the CurrentUser My store for the tests of one collection,
-''' made with openssl and imported with Mono's certmgr; removed again, key included, at the end.
+''' made with openssl and imported with Mono's certmgr; removed again, key included, at the end,
+''' with what the tunnels' threads wrote to the registry after their tests.
 ''' </summary>
 Public Class TestCertificate
     Implements IDisposable
     Public Cert As X509Certificate2
+    Private Registry As New RegistryCleanup
     Private Folder As String = Path.Combine(Path.GetTempPath(), "ralnomex-cert-" & Guid.NewGuid().ToString("N"))
     Private KeyFolder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), ".mono", "keypairs")
     Private KeysBefore As New List(Of String)
@@ -30,6 +32,10 @@ Public Class TestCertificate
         Run("certmgr", "-importKey -c -p test My cert.pfx")
         Run("certmgr", "-add -c My cert.cer")
         Cert = New X509Certificate2(Path.Combine(Folder, "cert.cer"))
+        Dim Store As New X509Store(StoreName.My, StoreLocation.CurrentUser)
+        Store.Open(OpenFlags.ReadOnly)
+        Assert.True(Store.Certificates.Find(X509FindType.FindByThumbprint, Cert.Thumbprint, False)(0).HasPrivateKey)
+        Store.Close()
     End Sub
 
     Private Sub Run(ByVal Command As String, ByVal Arguments As String)
@@ -49,6 +55,8 @@ Public Class TestCertificate
             Next
         End If
         Directory.Delete(Folder, True)
+        Thread.Sleep(1500)
+        Registry.Dispose()
     End Sub
 End Class
 
@@ -72,14 +80,24 @@ Public Class RegistryCleanup
         Next
     End Sub
 
+    ''' <summary>
+    ''' Deletes, trying again for up to two seconds while the tunnels' threads still write.
+    ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
         For i As Integer = 0 To 1
-            If Not Existed(i) Then Hives(i).DeleteSubKeyTree("Software\Selravio", False)
+            For Attempt As Integer = 1 To 20
+                Try
+                    If Not Existed(i) Then Hives(i).DeleteSubKeyTree("Software\Selravio", False)
+                    Exit For
+                Catch ex As Exception
+                    Thread.Sleep(100)
+                End Try
+            Next
         Next
     End Sub
 End Class
 
-Public Module Net
+Public Module Wire
     Public Function FreePort() As Integer
         Dim L As New TcpListener(IPAddress.Loopback, 0)
         L.Start()
@@ -87,9 +105,24 @@ Public Module Net
         L.Stop()
     End Function
 
+    ''' <summary>
+    ''' Connects to the port on 127.0.0.1, trying for up to ten seconds while the listener starts.
+    ''' </summary>
+    Public Function Connect(ByVal Port As Integer) As TcpClient
+        Dim Client As TcpClient = Nothing
+        WaitFor(Function()
+                    Try
+                        Client = New TcpClient("127.0.0.1", Port)
+                    Catch ex As SocketException
+                    End Try
+                    Return Client IsNot Nothing
+                End Function)
+        Assert.NotNull(Client)
+        Return Client
+    End Function
+
     Public Function TlsClient(ByVal Port As Integer) As SslStream
-        Dim Client As New TcpClient("127.0.0.1", Port)
-        Dim Tls As New SslStream(Client.GetStream(), False, Function(s, c, ch, e) True)
+        Dim Tls As New SslStream(Connect(Port).GetStream(), False, Function(s, c, ch, e) True)
         Tls.ReadTimeout = 10000
         Tls.AuthenticateAsClient("127.0.0.1", Nothing, SslProtocols.Tls, False)
         Return Tls
@@ -111,6 +144,14 @@ Public Module Net
         Catch ex As IOException
         End Try
         Return Text
+    End Function
+
+    ''' <summary>
+    ''' True where the other side closes the stream within four seconds.
+    ''' </summary>
+    Public Function ClosesSoon(ByVal S As Stream) As Boolean
+        Dim Started As Date = Now
+        Return ReadUntil(S, vbNullChar) = "" AndAlso (Now - Started).TotalSeconds < 4
     End Function
 
     Public Sub Send(ByVal S As Stream, ByVal Text As String)
@@ -139,6 +180,7 @@ Public Class TestTarget
     Implements IDisposable
     Public Port As Integer = FreePort()
     Public Received As String = ""
+    Public Closed As Integer = 0
     Private Reply As String
     Private Listener As New TcpListener(IPAddress.Loopback, Port)
 
@@ -171,6 +213,7 @@ Public Class TestTarget
             Client.Close()
         Catch ex As Exception
         End Try
+        Threading.Interlocked.Increment(Closed)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
