@@ -88,6 +88,7 @@ Module WebTranslator
             ' *************************************************
 
             On Error Resume Next
+            TranslateIT = ""
 
             ' All module-level state (the last-result fields, the dictionary and TransCacheItem)
             ' is read and written inside this lock, so concurrent requests are serialized.
@@ -199,8 +200,8 @@ Module WebTranslator
                         WebString = String.Format(WebString, Uri.EscapeDataString(UseThisString), SourceLangauge, TargetLanguage)
                     End If
 
-                    ' If the request throws, DownloadedString stays empty, so an empty string is
-                    ' returned and nothing is cached.
+                    ' If the request throws, Resume Next goes on after the SyncLock block, so the
+                    ' empty string set above is returned and nothing is cached.
                     DownloadedString = WebClient.DownloadString(WebString)
 
                     If DownloadedString Is Nothing Then DownloadedString = ""
