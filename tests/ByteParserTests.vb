@@ -1,6 +1,3 @@
-Imports System.Text
-Imports Xunit
-
 Public Class ByteParserTests
     Private Shared Function Bytes(ByVal Text As String) As ByteString
         Dim Buffer() As Byte = Encoding.ASCII.GetBytes(Text)

@@ -1,6 +1,3 @@
-Imports System.Net.Sockets
-Imports Xunit
-
 <Collection("Tunnels")>
 Public Class EasySSLTests
     Private TestCert As TestCertificate

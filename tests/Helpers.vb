@@ -1,13 +1,3 @@
-Imports System.IO
-Imports System.Net
-Imports System.Net.Security
-Imports System.Net.Sockets
-Imports System.Security.Authentication
-Imports System.Security.Cryptography.X509Certificates
-Imports System.Text
-Imports System.Threading
-Imports Xunit
-
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
@@ -55,7 +45,6 @@ Public Class TestCertificate
             Next
         End If
         Directory.Delete(Folder, True)
-        Thread.Sleep(1500)
         Registry.Dispose()
     End Sub
 End Class
@@ -81,9 +70,11 @@ Public Class RegistryCleanup
     End Sub
 
     ''' <summary>
-    ''' Deletes, trying again for up to two seconds while the tunnels' threads still write.
+    ''' Deletes once the stopped tunnels' threads have had a second to end, since Mono's registry
+    ''' keeps a key that is written while its tree is deleted; tries again for up to two seconds.
     ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
+        Thread.Sleep(1000)
         For i As Integer = 0 To 1
             For Attempt As Integer = 1 To 20
                 Try

@@ -1,5 +1,3 @@
-Imports Xunit
-
 <Collection("Tunnels")>
 Public Class SSLsharedTests
     <Fact>

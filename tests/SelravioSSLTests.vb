@@ -1,8 +1,3 @@
-Imports System.IO
-Imports System.Net.Sockets
-Imports System.Text.RegularExpressions
-Imports Xunit
-
 <Collection("Tunnels")>
 Public Class SelravioSSLTests
     Private TestCert As TestCertificate

@@ -1,6 +1,3 @@
-Imports System.Net
-Imports Xunit
-
 ''' <summary>
 ''' WebTranslator against the MyMemory stand-in, at which the default proxy setting points the
 ''' service's fixed address. Each test asks texts of its own, since the caches last.

@@ -1,8 +1,3 @@
-Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Text
-
 ''' <summary>
 ''' Stand-in for the MyMemory translation web service, which is not to be had here. An HTTP server
 ''' on 127.0.0.1 that answers GET /api/get?q=TEXT&amp;langpair=FROM|TO in the service's JSON shape,
