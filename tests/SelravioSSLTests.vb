@@ -65,6 +65,7 @@ Public Class SelravioSSLTests
             End Try
         End Using
     End Sub
+
     <Fact>
     Public Sub CertificateIsFoundByThumbprintOrSerialAndFallsBack()
         Using Cleanup As New RegistryCleanup
@@ -83,7 +84,6 @@ Public Class SelravioSSLTests
         Using Cleanup As New RegistryCleanup, Target As New TestTarget()
             Dim Port As Integer = FreePort()
             Dim Tunnel As New SelravioSSL(Port, True, "127.0.0.1", Target.Port, "", True)
-            Threading.Thread.Sleep(300)
             Assert.Throws(Of SocketException)(Sub() Call New TcpClient("127.0.0.1", Port).Close())
             Assert.EndsWith("Stopped all because of missing license" & vbCrLf, File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SSH.log")))
         End Using
