@@ -16,16 +16,31 @@ Public Class TestCertificate
     Public Sub New()
         Directory.CreateDirectory(Folder)
         If Directory.Exists(KeyFolder) Then KeysBefore.AddRange(Directory.GetFiles(KeyFolder))
-        Run("openssl", "req -x509 -newkey rsa:2048 -nodes -keyout key.pem -out cert.pem -days 2 -subj /CN=127.0.0.1")
-        Run("openssl", "x509 -outform der -in cert.pem -out cert.cer")
-        Run("openssl", "pkcs12 -export -in cert.pem -inkey key.pem -out cert.pfx -passout pass:test -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1")
-        Run("certmgr", "-importKey -c -p test My cert.pfx")
-        Run("certmgr", "-add -c My cert.cer")
-        Cert = New X509Certificate2(Path.Combine(Folder, "cert.cer"))
+        ' Mono finds no private key where a part of the key is a byte shorter than usual, as openssl
+        ' makes now and then: such a certificate is removed and another one made, ten times at most.
+        For Attempt As Integer = 1 To 10
+            If Cert IsNot Nothing Then RemoveCert()
+            Run("openssl", "req -x509 -newkey rsa:2048 -nodes -keyout key.pem -out cert.pem -days 2 -subj /CN=127.0.0.1")
+            Run("openssl", "x509 -outform der -in cert.pem -out cert.cer")
+            Run("openssl", "pkcs12 -export -in cert.pem -inkey key.pem -out cert.pfx -passout pass:test -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1")
+            Run("certmgr", "-importKey -c -p test My cert.pfx")
+            Run("certmgr", "-add -c My cert.cer")
+            Cert = New X509Certificate2(Path.Combine(Folder, "cert.cer"))
+            If HasKey() Then Exit For
+        Next
+        Assert.True(HasKey())
+    End Sub
+
+    Private Function HasKey() As Boolean
         Dim Store As New X509Store(StoreName.My, StoreLocation.CurrentUser)
         Store.Open(OpenFlags.ReadOnly)
-        Assert.True(Store.Certificates.Find(X509FindType.FindByThumbprint, Cert.Thumbprint, False)(0).HasPrivateKey)
+        HasKey = Store.Certificates.Find(X509FindType.FindByThumbprint, Cert.Thumbprint, False)(0).HasPrivateKey
         Store.Close()
+    End Function
+
+    Private Sub RemoveCert()
+        Dim Store As New X509Store(StoreName.My, StoreLocation.CurrentUser)
+        Store.Open(OpenFlags.ReadWrite) : Store.Remove(Cert) : Store.Close()
     End Sub
 
     Private Sub Run(ByVal Command As String, ByVal Arguments As String)
@@ -37,8 +52,7 @@ Public Class TestCertificate
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Dim Store As New X509Store(StoreName.My, StoreLocation.CurrentUser)
-        Store.Open(OpenFlags.ReadWrite) : Store.Remove(Cert) : Store.Close()
+        RemoveCert()
         If Directory.Exists(KeyFolder) Then
             For Each F As String In Directory.GetFiles(KeyFolder)
                 If Not KeysBefore.Contains(F) Then File.Delete(F)
@@ -97,18 +111,20 @@ Public Module Wire
     End Function
 
     ''' <summary>
-    ''' Connects to the port on 127.0.0.1, trying for up to ten seconds while the listener starts.
+    ''' Connects to the port on 127.0.0.1, trying for up to ten seconds while the listener starts; its
+    ''' reads wait ten seconds at most.
     ''' </summary>
     Public Function Connect(ByVal Port As Integer) As TcpClient
         Dim Client As TcpClient = Nothing
         WaitFor(Function()
                     Try
-                        Client = New TcpClient("127.0.0.1", Port)
+                        If Client Is Nothing Then Client = New TcpClient("127.0.0.1", Port)
                     Catch ex As SocketException
                     End Try
                     Return Client IsNot Nothing
                 End Function)
         Assert.NotNull(Client)
+        Client.ReceiveTimeout = 10000
         Return Client
     End Function
 
@@ -142,6 +158,7 @@ Public Module Wire
     ''' </summary>
     Public Function ClosesSoon(ByVal S As Stream) As Boolean
         Dim Started As Date = Now
+        S.ReadTimeout = 5000
         Return ReadUntil(S, vbNullChar) = "" AndAlso (Now - Started).TotalSeconds < 4
     End Function
 
