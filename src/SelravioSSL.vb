@@ -720,7 +720,7 @@ Public Class SelravioSSL
             inClientSocket = Nothing
             IPisBlackedOut = False
             isWhiteListedIPBypassed = False
-            BypassIPCheck = True
+            BypassIPCheck = False
             clientIP = ""
 
             If (_cert Is Nothing And NO_SSL = False) Then _cert = Certificate()
@@ -1409,6 +1409,7 @@ outstanding:
                     System.Threading.Thread.Sleep(10)
                 Else
                     sMsg = ex.Message
+                    Call CloseSockets(sMsg)
                 End If
 outstanding2:
             End Try
@@ -1535,7 +1536,7 @@ outstanding2:
                     Try
                         SSLUnderlying = ClientSocket.GetStream()
                         SSLData = New SslStream(SSLUnderlying)
-                        SSLData.AuthenticateAsServer(_cert, False, SslProtocols.Default, False)
+                        SSLData.AuthenticateAsServer(_cert, False, SslProtocols.Tls12, False)
                         SSLData.ReadTimeout = 10
                         SSLData.WriteTimeout = 50000
 
@@ -1552,12 +1553,14 @@ outstanding2:
                         Call DoChat(SSLData, Stream2)
                     Catch ex As Exception
                         sMsg = ex.Message
+                        Call CloseSockets(sMsg)
                     End Try
                 End If
 outstanding:
 
             Catch ex As Exception
                 sMsg = ex.Message
+                Call CloseSockets(sMsg)
             End Try
             Try
                 RaiseEvent ThreadComplete(Threading.Thread.CurrentThread.ManagedThreadId)
@@ -1566,6 +1569,17 @@ outstanding:
             End Try
 
 
+        End Sub
+        ''' <summary>
+        ''' After a failed connect, handshake or chat: writes its message to the event log and closes the
+        ''' client's and the target's sockets.
+        ''' </summary>
+        Private Sub CloseSockets(ByVal sMsg As String)
+            On Error Resume Next
+            PlainHelper.WriteEventLog("Client Exception: " & sMsg, "Selravio", EventLogEntryType.Information, 0)
+            If (Not ClientSocket Is Nothing) Then ClientSocket.Close()
+            If (Not TargetSocket Is Nothing) Then TargetSocket.Close()
+            Err.Clear()
         End Sub
         Private Function ReadBuffer_BA(ByRef readerSSL As NetworkStream, ByRef reader As NetworkStream, ByRef OutputBuffer() As Byte, Optional ByVal bSize As Integer = 8192, Optional ByRef GotCRLF As Boolean = False) As Integer
 
@@ -1661,8 +1675,8 @@ outstanding:
 
 
                                         ' Lets Copy the remaining Buffer with the new data to process
-                                        Array.Resize(_BufferPlain, _BufferPlain.Length + tmpbuf.Length)
-                                        Array.Copy(tmpbuf, 0, _BufferPlain, lowLeft, tmpbuf.Length)
+                                        Array.Resize(_BufferPlain, _BufferPlain.Length + count)
+                                        Array.Copy(extBuffer, 0, _BufferPlain, lowLeft, count)
 
                                         ' Lets start searching for the last _BufferEmptyChar
                                         '"RIGHT TO LEFT"
@@ -1991,8 +2005,8 @@ outstanding:
 
 
                                         ' Lets Copy the remaining Buffer with the new data to process
-                                        Array.Resize(_BufferSSL, _BufferSSL.Length + tmpbuf.Length)
-                                        Array.Copy(tmpbuf, 0, _BufferSSL, lowLeft, tmpbuf.Length)
+                                        Array.Resize(_BufferSSL, _BufferSSL.Length + count)
+                                        Array.Copy(extBuffer, 0, _BufferSSL, lowLeft, count)
 
                                         ' Lets start searching for the last _BufferEmptyChar
                                         '"RIGHT TO LEFT"

@@ -131,7 +131,7 @@ Public Module Wire
     Public Function TlsClient(ByVal Port As Integer) As SslStream
         Dim Tls As New SslStream(Connect(Port).GetStream(), False, Function(s, c, ch, e) True)
         Tls.ReadTimeout = 10000
-        Tls.AuthenticateAsClient("127.0.0.1", Nothing, SslProtocols.Tls, False)
+        Tls.AuthenticateAsClient("127.0.0.1", Nothing, SslProtocols.Tls12, False)
         Return Tls
     End Function
 

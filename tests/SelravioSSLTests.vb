@@ -10,7 +10,7 @@ Public Class SelravioSSLTests
     Public Sub TlsTunnelRewritesHostAndRelaysTheReply()
         Using Cleanup As New RegistryCleanup, Target As New TestTarget("HTTP/1.1 200 OK" & vbCrLf & "Content-Length: 5" & vbCrLf & vbCrLf & "hello")
             Dim Port As Integer = FreePort()
-            Dim Ev As New TunnelEvents(New SelravioSSL(Port, True, "127.0.0.1", Target.Port, TestCert.Cert.Thumbprint & "selravio"))
+            Dim Ev As New TunnelEvents(New SelravioSSL(Port, True, "127.0.0.1", Target.Port, TestCert.Cert.Thumbprint & "selravio", IPBlackList:=New Dictionary(Of String, String) From {{"127.000.000.002", ""}}))
             Try
                 Dim Tls = TlsClient(Port)
                 Send(Tls, "GET /a HTTP/1.1" & vbCrLf & "Host: example.test" & vbCrLf & vbCrLf)
@@ -25,6 +25,17 @@ Public Class SelravioSSLTests
                 Assert.Contains("write GET /a HTTP/1.1" & vbCrLf & "Host: 127.0.0.1:" & Target.Port, Seen)
                 Assert.Contains("write HTTP/1.1 200 OK", Seen)
                 Assert.Contains("Returning Certificate: " & TestCert.Cert.Thumbprint, File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SSH.log")))
+
+                Dim Listed As New TcpClient(New IPEndPoint(IPAddress.Parse("127.0.0.2"), 0)) ' on the blacklist
+                Listed.Connect("127.0.0.1", Port)
+                Assert.True(ClosesSoon(Listed.GetStream()))
+                Dim Tls10 As New SslStream(Connect(Port).GetStream(), False, Function(s, c, ch, e) True)
+                Assert.ThrowsAny(Of Exception)(Sub() Tls10.AuthenticateAsClient("127.0.0.1", Nothing, SslProtocols.Tls, False))
+                Dim NoTls As Stream = Connect(Port).GetStream()
+                Send(NoTls, "GET /b HTTP/1.1" & vbCrLf & vbCrLf)
+                Assert.True(ClosesSoon(NoTls))
+                Dim Started As Date = Now ' the failed handshakes' targets are closed with them
+                Assert.True(WaitFor(Function() Target.Closed = 2) AndAlso (Now - Started).TotalSeconds < 4)
             Finally
                 Ev.Tunnel.StopALL()
             End Try
@@ -60,6 +71,8 @@ Public Class SelravioSSLTests
                     Client.Close()
                 Next
                 Assert.Equal("pingpong", Target.Received)
+                Target.Dispose()
+                Assert.True(ClosesSoon(Connect(Port).GetStream())) ' the target refuses
             Finally
                 Tunnel.StopALL()
             End Try
@@ -124,6 +137,7 @@ Public Class SelravioSSLTests
         Using Cleanup As New RegistryCleanup
             SSLshared.DoEnd = False
             Dim Ev As New TunnelEvents(New SelravioSSL(5040, NoSSL:=True))
+            Dim TlsEv As TunnelEvents = Nothing
             Try
                 Dim Gateway As TcpClient = Connect(5040)
                 Assert.Equal("0E0000000000cgAD83" & vbCr, ReadUntil(Gateway.GetStream(), vbCr))
@@ -131,8 +145,20 @@ Public Class SelravioSSLTests
                 Assert.True(WaitFor(Function() Ev.Seen.Contains("buffered ")))
                 Assert.Matches("(?m)^buffered AB\rCD\r$", Ev.Seen)
                 Assert.NotNull(Ev.Cache)
+                Dim Second As TcpClient = Connect(5040)
+                Send(Second.GetStream(), New String("X"c, 20000) & vbCr)
+                Assert.True(WaitFor(Function() Ev.Seen.Contains("buffered X")))
+                Assert.Matches("(?m)^buffered X{20000}\r$", Ev.Seen)
+
+                Dim Port As Integer = FreePort()
+                TlsEv = New TunnelEvents(New SelravioSSL(Port, True, "swallow", 0, TestCert.Cert.Thumbprint & "selravio", ForceBuffering:=True))
+                Dim Tls = TlsClient(Port)
+                Send(Tls, New String("Y"c, 20000) & vbCr)
+                Assert.True(WaitFor(Function() TlsEv.Seen.Contains("read False Y")))
+                Assert.Matches("(?m)^read False Y{20000}\r$", TlsEv.Seen)
             Finally
                 Ev.Tunnel.StopALL()
+                If TlsEv IsNot Nothing Then TlsEv.Tunnel.StopALL()
             End Try
         End Using
     End Sub
