@@ -186,8 +186,7 @@ Module WebTranslator
                     ' Line-break markers are sent as spaces. They are restored at the end by
                     ' turning every space in the result into a marker.
                     If InStr(LCase(ToBeTranslated), "%%br%%") > 0 Then
-                        ToBeTranslated = Replace(ToBeTranslated, "%%br%%", " ")
-                        UseThisString = ToBeTranslated
+                        UseThisString = Replace(ToBeTranslated, "%%br%%", " ")
                         NewlinesExisted = True
                     End If
 
@@ -203,6 +202,7 @@ Module WebTranslator
                     ' If the request throws, Resume Next goes on after the SyncLock block, so the
                     ' empty string set above is returned and nothing is cached.
                     DownloadedString = WebClient.DownloadString(WebString)
+                    WebClient.Dispose()
 
                     If DownloadedString Is Nothing Then DownloadedString = ""
 
@@ -210,8 +210,8 @@ Module WebTranslator
                         ' Translate Charactors Like \u003d Into letters
                         If InStr(LCase(DownloadedString), "\u") > 0 Then
                             count = 1
-                            Do While count <= 65000 And InStr(LCase(DownloadedString), "\u") > 0
-                                StartPos = InStr(LCase(DownloadedString), "\u")
+                            Do While count <= 65000 And InStr(StartPos + 1, LCase(DownloadedString), "\u") > 0
+                                StartPos = InStr(StartPos + 1, LCase(DownloadedString), "\u")
                                 If StartPos > 0 Then
                                     FoundString = Mid(DownloadedString, StartPos + 2, 4)
                                     Err.Clear()
@@ -296,6 +296,15 @@ Module WebTranslator
 
                     TranslationResult = Trim(TranslationResult)
 
+                    ' Entities are decoded before storing, so cache hits return the decoded form.
+                    ' "&amp;" is decoded after "&apos;" and "&quot;", so "&amp;quot;" ends as
+                    ' "&quot;" rather than a quote.
+                    TranslationResult = Replace(TranslationResult, "&apos;", "'")
+                    TranslationResult = Replace(TranslationResult, "&quot;", """")
+                    TranslationResult = Replace(TranslationResult, "&amp;", "&")
+                    TranslationResult = Replace(TranslationResult, "&lt;", "<")
+                    TranslationResult = Replace(TranslationResult, "&gt;", ">") ' in case there is <html>Something</html>
+
                     ' Only non-empty results are remembered, so empty answers are requested again
                     ' next time.
                     If TranslationResult <> "" And UseThisString <> "" Then
@@ -313,15 +322,15 @@ Module WebTranslator
                             TranslationResult = Replace(TranslationResult, " ", "%%br%%")
                         End If
 
-                        ' The stored input is the marker-free text that was sent, not the caller's
-                        ' original.
-                        LastInput = UseThisString
+                        ' The stored input is the caller's text, markers included, so that the same
+                        ' words with plain spaces are not taken for it.
+                        LastInput = ToBeTranslated
                         LastOutput = TranslationResult
                         LastInputLanguage = SourceLangauge
                         LastOutputLanguage = TargetLanguage
                         LastQuality = Quality
 
-                        TransCacheItem.LastInput = UseThisString
+                        TransCacheItem.LastInput = ToBeTranslated
                         TransCacheItem.LastOutput = TranslationResult
                         TransCacheItem.LastInputLanguage = SourceLangauge
                         TransCacheItem.LastOutputLanguage = TargetLanguage
@@ -330,24 +339,14 @@ Module WebTranslator
                         ' An existing key is never overwritten, so the first language pair stored
                         ' for a text stays.
                         If TranslationCache.Count = 0 Then
-                            TranslationCache.Add(Trim(UseThisString), TransCacheItem)
+                            TranslationCache.Add(Trim(ToBeTranslated), TransCacheItem)
                         Else
-                            If Not TranslationCache.ContainsKey(Trim(UseThisString)) Then
-                                TranslationCache.Add(Trim(UseThisString), TransCacheItem)
+                            If Not TranslationCache.ContainsKey(Trim(ToBeTranslated)) Then
+                                TranslationCache.Add(Trim(ToBeTranslated), TransCacheItem)
                             End If
                         End If
 
                     End If
-
-                    ' Entities are decoded after storing, so LastOutput and cached entries keep
-                    ' the encoded form and cache hits return it as stored. "&amp;" is decoded
-                    ' after "&apos;" and "&quot;", so "&amp;quot;" ends as "&quot;" rather than a
-                    ' quote.
-                    TranslationResult = Replace(TranslationResult, "&apos;", "'")
-                    TranslationResult = Replace(TranslationResult, "&quot;", """")
-                    TranslationResult = Replace(TranslationResult, "&amp;", "&")
-                    TranslationResult = Replace(TranslationResult, "&lt;", "<")
-                    TranslationResult = Replace(TranslationResult, "&gt;", ">") ' in case there is <html>Something</html>
 
                     ' *************************************************
 

@@ -24,7 +24,9 @@ Public Class WebTranslatorTests
         Assert.Equal("welt", WebTranslator.Translate_IT("world", Quality, "en", "de"))
         Assert.Equal("gut%%br%%Morgen", WebTranslator.Translate_IT("good%%br%%morning", Quality, "en", "de"))
         Assert.Equal("Schön Zähler ""Zitat""", WebTranslator.Translate_IT("Beautiful counter quote", Quality, "en", "de"))
-        Assert.Equal(4, Server.Requests)
+        Assert.Equal("Schön Zähler ""Zitat""", WebTranslator.Translate_IT("Beautiful counter quote", Quality, "en", "de"))
+        Assert.Equal("gut Morgen", WebTranslator.Translate_IT("good morning", Quality, "en", "de"))
+        Assert.Equal(5, Server.Requests)
     End Sub
 
     <Fact>
