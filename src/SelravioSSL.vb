@@ -1083,7 +1083,7 @@ Public Class SelravioSSL
             Err.Clear()
             If (Not SSLUnderlying Is Nothing) Then
                 If (SSLUnderlying.CanWrite = True) Then
-                    Call writeBuffer_BA(SSLUnderlying, Nothing, Arr, Arr.Length)
+                    Call writeBufferPlain(SSLUnderlying, Nothing, Arr, Arr.Length)
                     Threading.Thread.Sleep(61111)
                 End If
             End If
@@ -1581,7 +1581,7 @@ outstanding:
             If (Not TargetSocket Is Nothing) Then TargetSocket.Close()
             Err.Clear()
         End Sub
-        Private Function ReadBuffer_BA(ByRef readerSSL As NetworkStream, ByRef reader As NetworkStream, ByRef OutputBuffer() As Byte, Optional ByVal bSize As Integer = 8192, Optional ByRef GotCRLF As Boolean = False) As Integer
+        Private Function ReadBufferPlain(ByRef readerSSL As NetworkStream, ByRef reader As NetworkStream, ByRef OutputBuffer() As Byte, Optional ByVal bSize As Integer = 8192, Optional ByRef GotCRLF As Boolean = False) As Integer
 
             Dim count As Integer
             Dim hasdata As Boolean
@@ -1913,7 +1913,7 @@ outstanding:
             Return CheckBufferLen
 
         End Function
-        Private Function ReadBufferBA(ByRef readerSSL As SslStream, ByRef reader As NetworkStream, ByRef OutputBuffer() As Byte, Optional ByVal bSize As Integer = 8192, Optional ByRef GotCRLF As Boolean = False) As Integer
+        Private Function ReadBufferSSL(ByRef readerSSL As SslStream, ByRef reader As NetworkStream, ByRef OutputBuffer() As Byte, Optional ByVal bSize As Integer = 8192, Optional ByRef GotCRLF As Boolean = False) As Integer
 
             Dim count As Integer
             Dim hasdata As Boolean
@@ -2341,7 +2341,7 @@ outstanding:
 
                                     If (ClientSTR Is Nothing) Then
                                     Else
-                                        receiveCount = ReadBuffer_BA(ClientSTR, Nothing, theBuffer, ClientSocket.ReceiveBufferSize, WasComplete)
+                                        receiveCount = ReadBufferPlain(ClientSTR, Nothing, theBuffer, ClientSocket.ReceiveBufferSize, WasComplete)
                                         If (receiveCount > 0) Then
 
                                             If (_SwallowTraffic = True) Then
@@ -2356,7 +2356,7 @@ outstanding:
                                                             If (ClientSTR Is Nothing) Then
                                                             Else
                                                                 If (ClientSTR.CanWrite = True) Then
-                                                                    Call writeBuffer_BA(ClientSTR, Nothing, loadByte, ClientSocket.SendBufferSize)
+                                                                    Call writeBufferPlain(ClientSTR, Nothing, loadByte, ClientSocket.SendBufferSize)
                                                                     ClientSTR.Flush()
                                                                 End If
                                                             End If
@@ -2379,7 +2379,7 @@ outstanding:
                                                         If (ClientSTR Is Nothing) Then
                                                         Else
                                                             If (ClientSTR.CanWrite = True) Then
-                                                                Call writeBuffer_BA(ClientSTR, Nothing, loadByte, ClientSocket.SendBufferSize)
+                                                                Call writeBufferPlain(ClientSTR, Nothing, loadByte, ClientSocket.SendBufferSize)
                                                                 ClientSTR.Flush()
                                                             End If
                                                         End If
@@ -2401,7 +2401,7 @@ outstanding:
                                                                 If (ClientSTR Is Nothing) Then
                                                                 Else
                                                                     If (ClientSTR.CanWrite = True) Then
-                                                                        Call writeBuffer_BA(ClientSTR, Nothing, loadByte, ClientSocket.SendBufferSize)
+                                                                        Call writeBufferPlain(ClientSTR, Nothing, loadByte, ClientSocket.SendBufferSize)
                                                                         ClientSTR.Flush()
                                                                     End If
                                                                 End If
@@ -2427,7 +2427,7 @@ outstanding:
                                                 Call Threading.Thread.Sleep(9)
                                                 If (TargetSTR Is Nothing) Then
                                                 Else
-                                                    receiveCount2 = ReadBuffer_BA(Nothing, TargetSTR, loadByte, TargetSocket.ReceiveBufferSize, WasComplete)
+                                                    receiveCount2 = ReadBufferPlain(Nothing, TargetSTR, loadByte, TargetSocket.ReceiveBufferSize, WasComplete)
                                                 End If
 
                                             End If
@@ -2446,7 +2446,7 @@ outstanding:
                                                     If (ClientSTR Is Nothing) Then
                                                     Else
                                                         If (ClientSTR.CanWrite = True) Then
-                                                            Call writeBuffer_BA(ClientSTR, Nothing, loadByte, ClientSocket.SendBufferSize)
+                                                            Call writeBufferPlain(ClientSTR, Nothing, loadByte, ClientSocket.SendBufferSize)
                                                             ClientSTR.Flush()
                                                         End If
                                                     End If
@@ -2463,7 +2463,7 @@ outstanding:
                                             If (TargetSTR.CanRead = True And (allowTxt = False Or TargetSTR.DataAvailable = True)) Then
                                                 receiveCount2 = 0
                                                 Call Threading.Thread.Sleep(9)
-                                                receiveCount2 = ReadBuffer_BA(Nothing, TargetSTR, loadByte, TargetSocket.ReceiveBufferSize, WasComplete)
+                                                receiveCount2 = ReadBufferPlain(Nothing, TargetSTR, loadByte, TargetSocket.ReceiveBufferSize, WasComplete)
 
                                             End If
 
@@ -2500,7 +2500,7 @@ outstanding:
 
                                 If (TargetSTR Is Nothing) Then
                                 Else
-                                    Call writeBuffer_BA(Nothing, TargetSTR, theBuffer, TargetSocket.SendBufferSize)
+                                    Call writeBufferPlain(Nothing, TargetSTR, theBuffer, TargetSocket.SendBufferSize)
                                 End If
                                 If (TargetSTR Is Nothing) Then
                                 Else
@@ -2527,7 +2527,7 @@ outstanding:
 
                                 If (ClientSTR Is Nothing) Then
                                 Else
-                                    Call writeBuffer_BA(ClientSTR, Nothing, loadByte, ClientSocket.SendBufferSize)
+                                    Call writeBufferPlain(ClientSTR, Nothing, loadByte, ClientSocket.SendBufferSize)
                                 End If
                                 If (ClientSTR Is Nothing) Then
                                 Else
@@ -2704,13 +2704,13 @@ outstanding:
                                                 Else
                                                     If (TargetSocket Is Nothing Or TargetSTR Is Nothing) Then
                                                     Else
-                                                        Call writeBuffer_BA(Nothing, TargetSTR, idleBuffer, idleBuffer.Length)
+                                                        Call writeBufferPlain(Nothing, TargetSTR, idleBuffer, idleBuffer.Length)
                                                     End If
                                                 End If
                                             Else
                                                 If (ClientSTR Is Nothing) Then
                                                 Else
-                                                    Call writeBuffer_BA(ClientSTR, Nothing, idleBuffer, idleBuffer.Length)
+                                                    Call writeBufferPlain(ClientSTR, Nothing, idleBuffer, idleBuffer.Length)
                                                 End If
                                             End If
                                         End If
@@ -2815,12 +2815,12 @@ outstanding:
                                 receiveCount = 0
                                 Call Threading.Thread.Sleep(9)
 
-                                receiveCount = ReadBufferBA(ClientSTR, Nothing, theBuffer, ClientSocket.ReceiveBufferSize, WasComplete)
+                                receiveCount = ReadBufferSSL(ClientSTR, Nothing, theBuffer, ClientSocket.ReceiveBufferSize, WasComplete)
                             ElseIf (TargetSTR.CanRead = True And (allowTxt = False Or TargetSTR.DataAvailable = True)) Then
                                 receiveCount2 = 0
                                 Call Threading.Thread.Sleep(9)
 
-                                receiveCount2 = ReadBufferBA(Nothing, TargetSTR, responseBuffer, TargetSocket.ReceiveBufferSize, WasComplete)
+                                receiveCount2 = ReadBufferSSL(Nothing, TargetSTR, responseBuffer, TargetSocket.ReceiveBufferSize, WasComplete)
                             End If
 
                         Catch ex As Exception
@@ -2853,7 +2853,7 @@ outstanding:
                                             If (InStr(LCase(responseStr), "100-continue") > 0) Then
 
                                                 responseBuffer = System.Text.Encoding.ASCII.GetBytes("100 Continue" & vbCrLf & "Server: Selravio" & vbCrLf)
-                                                Call writeBufferBA(ClientSTR, Nothing, responseBuffer, ClientSocket.SendBufferSize)
+                                                Call writeBufferSSL(ClientSTR, Nothing, responseBuffer, ClientSocket.SendBufferSize)
                                                 ClientSTR.Flush()
                                                 Array.Resize(responseBuffer, 0)
                                                 allowTxt = True
@@ -2873,7 +2873,7 @@ outstanding:
                             cSTRLastRWD = Now()
                             Call Threading.Thread.Sleep(9)
 
-                            Call writeBufferBA(Nothing, TargetSTR, theBuffer, TargetSocket.SendBufferSize)
+                            Call writeBufferSSL(Nothing, TargetSTR, theBuffer, TargetSocket.SendBufferSize)
                             TargetSTR.Flush()
 
                             allowTxt = False
@@ -2894,7 +2894,7 @@ outstanding:
                             cSTRLastRWD = Now()
                             Call Threading.Thread.Sleep(9)
 
-                            Call writeBufferBA(ClientSTR, Nothing, responseBuffer, ClientSocket.SendBufferSize)
+                            Call writeBufferSSL(ClientSTR, Nothing, responseBuffer, ClientSocket.SendBufferSize)
                             ClientSTR.Flush()
                             Array.Resize(responseBuffer, 0)
                             allowTxt = True
@@ -3046,12 +3046,12 @@ outstanding:
                                         If (WriteFromRevDirection = True) Then
                                             If (TargetSTR Is Nothing) Then
                                             Else
-                                                Call writeBufferBA(Nothing, TargetSTR, idleBuffer, idleBuffer.Length)
+                                                Call writeBufferSSL(Nothing, TargetSTR, idleBuffer, idleBuffer.Length)
                                             End If
                                         Else
                                             If (ClientSTR Is Nothing) Then
                                             Else
-                                                Call writeBufferBA(ClientSTR, Nothing, idleBuffer, idleBuffer.Length)
+                                                Call writeBufferSSL(ClientSTR, Nothing, idleBuffer, idleBuffer.Length)
                                             End If
                                         End If
                                     End If
@@ -3089,7 +3089,7 @@ outstanding:
 
         End Sub
 
-        Private Sub writeBuffer_BA(ByRef writerSSL As NetworkStream, ByRef writer As NetworkStream, ByRef OutputBuffer() As Byte, Optional ByVal bSize As Integer = 8192)
+        Private Sub writeBufferPlain(ByRef writerSSL As NetworkStream, ByRef writer As NetworkStream, ByRef OutputBuffer() As Byte, Optional ByVal bSize As Integer = 8192)
             Dim chunk() As Byte = New Byte() {}
             Dim counter As Integer = 0
             Dim count As Integer = 0
@@ -3199,7 +3199,7 @@ outstanding:
                 End If
             End If
         End Sub
-        Private Sub writeBufferBA(ByRef writerSSL As SslStream, ByRef writer As NetworkStream, ByRef OutputBuffer() As Byte, Optional ByVal bSize As Integer = 8192)
+        Private Sub writeBufferSSL(ByRef writerSSL As SslStream, ByRef writer As NetworkStream, ByRef OutputBuffer() As Byte, Optional ByVal bSize As Integer = 8192)
             Dim chunk() As Byte = New Byte() {}
             Dim counter As Integer = 0
             Dim count As Integer = 0
