@@ -3338,8 +3338,7 @@ outstanding:
         End Property
         Private ReadOnly Property ContentLength(ByVal theBuffer() As Char) As Long
             Get
-                Dim strINI As String = New String(theBuffer)
-                Dim arrINI() As Char = theBuffer
+                Dim BufferText As String = New String(theBuffer)
                 Dim CrLf As String = Seperator(theBuffer)
                 Dim Arr() As String = {}
                 Dim tv As String = ""
@@ -3348,9 +3347,9 @@ outstanding:
                 cValue = 0
                 If theBuffer.Length > 5 Then
                     If (Not _TargetHost = "") And (_TargetPort > 0) Then
-                        If (InStr(LCase(strINI), "content-length:") > 0) And (InStr(strINI, vbLf) > 0 Or InStr(strINI, vbCr) > 0) Then
+                        If (InStr(LCase(BufferText), "content-length:") > 0) And (InStr(BufferText, vbLf) > 0 Or InStr(BufferText, vbCr) > 0) Then
                             If Not CrLf = "" Then
-                                Arr = Split(strINI, CrLf)
+                                Arr = Split(BufferText, CrLf)
                                 Err.Clear()
                                 If (Arr.Length > 0) Then
                                     For Each line In Arr
@@ -3399,11 +3398,11 @@ outstanding:
 
                 Dim SeperatorLF As Integer = 0
                 Dim SeperatorCR As Integer = 0
-                Dim strINI As String = New String(theBuffer)
+                Dim BufferText As String = New String(theBuffer)
                 Dim tv As String = ""
 
-                SeperatorLF = InStr(strINI, vbLf)
-                SeperatorCR = InStr(strINI, vbCr)
+                SeperatorLF = InStr(BufferText, vbLf)
+                SeperatorCR = InStr(BufferText, vbCr)
                 If (SeperatorLF > 0 And SeperatorCR > 0) Then
                     If (SeperatorLF + 1 = SeperatorCR) Then
                         tv = vbLf & vbCr
@@ -3428,19 +3427,17 @@ outstanding:
 
                 If (tv = "") Then tv = vbCrLf
 
-                Dim _Seperator As String = tv
-                Return _Seperator
+                Return tv
             End Get
         End Property
 
         Private Function RewriteInBuffer(ByRef theBuffer() As Byte) As Boolean
             On Error Resume Next
-            Dim strINI As String = System.Text.ASCIIEncoding.ASCII.GetString(theBuffer)
-            Dim arrINI() As Byte = theBuffer
-            Dim cINI As Integer = 0
+            Dim BufferText As String = System.Text.ASCIIEncoding.ASCII.GetString(theBuffer)
+            Dim HostEndPos As Integer = 0
             Dim tv As String = ""
             Dim Seperator As String = ""
-            Dim pINI As Integer = 0
+            Dim HostPos As Integer = 0
             Dim findHost As String = ""
             Dim newHost As String = ""
             Dim Arr() As String = {}
@@ -3455,10 +3452,10 @@ outstanding:
 
             If theBuffer.Length > 5 Then
                 If (Not _TargetHost = "") And (_TargetPort > 0) Then
-                    If (InStr(LCase(strINI), "host:") > 0) And (InStr(strINI, vbLf) > 0 Or InStr(strINI, vbCr) > 0) Then
-                        Seperator = Me.Seperator(strINI)
+                    If (InStr(LCase(BufferText), "host:") > 0) And (InStr(BufferText, vbLf) > 0 Or InStr(BufferText, vbCr) > 0) Then
+                        Seperator = Me.Seperator(BufferText)
                         If Not Seperator = "" Then
-                            Arr = Split(strINI, Seperator)
+                            Arr = Split(BufferText, Seperator)
                             Err.Clear()
                             If (Arr.Length > 0) Then
                                 For Each line In Arr
@@ -3491,18 +3488,18 @@ outstanding:
                 If Not Trim(findHost) = "" Then
                     If Not Seperator = "" Then
 
-                        pINI = PlainHelper.SearchByteArray(theBuffer, System.Text.Encoding.ASCII.GetBytes(findHost))
+                        HostPos = PlainHelper.SearchByteArray(theBuffer, System.Text.Encoding.ASCII.GetBytes(findHost))
 
-                        If (pINI > 0) Then
-                            cINI = PlainHelper.SearchByteArray(theBuffer, System.Text.Encoding.ASCII.GetBytes(Seperator), pINI + 5)
-                            If (cINI > 0 And cINI > pINI) Then
+                        If (HostPos > 0) Then
+                            HostEndPos = PlainHelper.SearchByteArray(theBuffer, System.Text.Encoding.ASCII.GetBytes(Seperator), HostPos + 5)
+                            If (HostEndPos > 0 And HostEndPos > HostPos) Then
                                 Err.Clear()
-                                Array.Resize(preCut, pINI)
-                                Array.Copy(theBuffer, 0, preCut, 0, pINI)
+                                Array.Resize(preCut, HostPos)
+                                Array.Copy(theBuffer, 0, preCut, 0, HostPos)
 
 
-                                Array.Resize(postCut, theBuffer.Length - cINI)
-                                Array.Copy(theBuffer, cINI, postCut, 0, theBuffer.Length - cINI)
+                                Array.Resize(postCut, theBuffer.Length - HostEndPos)
+                                Array.Copy(theBuffer, HostEndPos, postCut, 0, theBuffer.Length - HostEndPos)
 
                                 insertBytes = System.Text.Encoding.ASCII.GetBytes(newHost)
 
