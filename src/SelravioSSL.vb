@@ -170,7 +170,6 @@ Public Class SelravioSSL
         Get
             On Error Resume Next
             Return PlainHelperThreadSafe.IsElevated()
-            Err.Clear()
         End Get
     End Property
 
@@ -312,10 +311,10 @@ Public Class SelravioSSL
             RV = False
             If (Trim(SerialORHash) <> "") Then
                 selravio = New SelravioSSL()
-                If (selravio Is Nothing) Then Return RV : Exit Property
+                If (selravio Is Nothing) Then Return RV
                 cert = selravio.Certificate(SerialORHash)
                 selravio = Nothing
-                If (cert Is Nothing) Then Return RV : Exit Property
+                If (cert Is Nothing) Then Return RV
                 Err.Clear()
                 If (UCase(Trim(Replace(cert.Thumbprint, " ", ""))) = UCase(Trim(Replace(SerialORHash, " ", "")))) Or UCase(Trim(Replace(cert.SerialNumber, " ", ""))) = UCase(Trim(Replace(SerialORHash, " ", ""))) Then
                     If (Err.Number = 0) Then
@@ -326,7 +325,6 @@ Public Class SelravioSSL
             End If
             Err.Clear()
             Return RV
-            Err.Clear()
         End Get
     End Property
 
@@ -353,7 +351,6 @@ Public Class SelravioSSL
             End If
             Err.Clear()
             Return RV
-            Err.Clear()
         End Get
         Set(value As String)
             On Error Resume Next
@@ -514,7 +511,6 @@ Public Class SelravioSSL
             End If
             Err.Clear()
             Return MyCert
-            Err.Clear()
         End Get
     End Property
 #End Region
@@ -854,10 +850,8 @@ Public Class SelravioSSL
             End If
             If (norm Is Nothing) Then norm = ""
             If (norm = "") Then norm = IPNumber
-            Normalized_IP = norm
             Err.Clear()
             Return norm
-            Err.Clear()
         End Get
     End Property
 
