@@ -1196,14 +1196,10 @@ Public Class SelravioSSL
             Dim Stream2 As NetworkStream = Nothing
             Dim doReason As String
 
-            Dim reader As IO.StreamReader = Nothing
-            Dim writer As IO.StreamWriter = Nothing
 
             Dim sMsg As String = ""
             Dim TargetConnected As Boolean = False
 
-            Dim swriter As IO.StreamWriter = Nothing
-            Dim sreader As IO.StreamReader = Nothing
             doReason = ""
 
             Try
@@ -1233,13 +1229,11 @@ Public Class SelravioSSL
 
             End Try
 
-            Dim AllowTrafficInThisClient As Boolean = False
             Dim AllowedIPs As String = ""
 
             Try
 
 
-                AllowTrafficInThisClient = False
                 AllowedIPs = ""
 
                 AllowedIPs = PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\Solar\LogIPs")
@@ -1423,11 +1417,7 @@ outstanding2:
         Private Sub doSSL()
             Dim Stream2 As NetworkStream = Nothing
             Dim doReason As String
-            Dim reader As IO.StreamReader = Nothing
-            Dim writer As IO.StreamWriter = Nothing
             Dim sMsg As String = ""
-            Dim swriter As IO.StreamWriter = Nothing
-            Dim sreader As IO.StreamReader = Nothing
             doReason = ""
             Dim TargetConnected As Boolean = False
 
@@ -1580,13 +1570,11 @@ outstanding:
             Dim count As Integer
             Dim hasdata As Boolean
             Dim ContLength As Long = 0
-            Dim contOrDefault As Integer = 0
             Dim contLoadOrDefault As Integer = 0
             Dim theBuffer() As Byte = New Byte(bSize) {}
             Dim theCount As Integer = 0
             Dim extBuffer() As Byte = New Byte(bSize) {}
             Dim header As String = ""
-            Dim errBytes As Integer = 0
             Dim errDesc As String = ""
             Dim iteration As Integer = 0
             Dim TotalExpected As Long = 0
@@ -1892,7 +1880,6 @@ continueLoop:
                     Loop
                 Catch ex As Exception
                     errDesc = ex.Message
-                    errBytes = Err.Number
                     PlainHelper.WriteEventLog("ReadBuffer Exception: " & errDesc, "Selravio", EventLogEntryType.Information, 0)
 
                     Try
@@ -1912,13 +1899,11 @@ outstanding:
             Dim count As Integer
             Dim hasdata As Boolean
             Dim ContLength As Long = 0
-            Dim contOrDefault As Integer = 0
             Dim contLoadOrDefault As Integer = 0
             Dim theBuffer() As Byte = New Byte(bSize) {}
             Dim theCount As Integer = 0
             Dim extBuffer() As Byte = New Byte(bSize) {}
             Dim header As String = ""
-            Dim errBytes As Integer = 0
             Dim errDesc As String = ""
             Dim iteration As Integer = 0
             Dim TotalExpected As Long = 0
@@ -2087,7 +2072,6 @@ outstanding:
                                                         Dim CLength As Long = ExtractContentLength(NB, lcntLen)
                                                         If (CLength > 0 And NB.Length - lcntLen < CLength And lcntLen > 0) Then
                                                             ' wir erwarten mehr Daten im Netstream
-                                                            Dim dStr As String = ""
                                                             Dim addbuffer() As Byte = New Byte(bSize) {}
                                                             Dim addcount As Integer = 0
                                                             Dim addcurrentCount As Long = 0
@@ -2214,7 +2198,6 @@ continueLoop:
                     Loop
                 Catch ex As Exception
                     errDesc = ex.Message
-                    errBytes = Err.Number
                 End Try
             End If
 outstanding:
@@ -2728,7 +2711,6 @@ outstanding:
                         End If
                     End While
                 Catch ex As Exception
-                    Dim strline As String = ex.Message
 
                 End Try
 
@@ -3094,7 +3076,6 @@ outstanding:
             Dim firstRun As Boolean = False
 
             Dim dummyBuf() As Byte = {}
-            Dim newoutputbuffer() As Byte = {}
 
             Dim Connected As Boolean = False
             If (TargetSocket Is Nothing) Then Connected = False Else Connected = TargetSocket.Connected
@@ -3204,7 +3185,6 @@ outstanding:
             Dim firstRun As Boolean = False
 
             Dim dummyBuf() As Byte = {}
-            Dim newoutputbuffer() As Byte = {}
 
 
             If (bSize < 1) Then bSize = 8192
