@@ -1,4 +1,3 @@
-Imports System.Runtime.InteropServices.Marshal
 Module SSLshared
     Public DoEnd As Boolean = False
     Private _BufferSizes As Integer = 0

@@ -1,12 +1,9 @@
-Imports System.IO
 Imports System.Threading
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Net.Security
 Imports System.Security.Authentication
-Imports System.Security.Cryptography
 Imports System.Security.Cryptography.X509Certificates
-Imports System.Security.Principal
 
 
 Public Class SelravioSSL

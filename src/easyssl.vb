@@ -1,4 +1,3 @@
-Imports System.Runtime.InteropServices.Marshal
 Public Class EasySSL
     Private LK As New LicKey("PhiNieJoe")
     Private LicenseCache As Integer = 0
