@@ -103,7 +103,7 @@ Public Class SelravioSSL
     Private connectionWaitHandle As New AutoResetEvent(False)
 
     Private StopAsyncLoop As Boolean = False
-    Private DisconnectBlackistedIP As Boolean = False
+    Private DisconnectBlacklistedIP As Boolean = False
 
     Private BlackListedIPs As New Dictionary(Of String, String)
     Private BlacklistedIPsObjLock As New Object
@@ -195,7 +195,7 @@ Public Class SelravioSSL
             IPEndPoint = client.Client.RemoteEndPoint
             IP = IPEndPoint.Address.ToString()
 
-            If (DisconnectBlackistedIP) Then
+            If (DisconnectBlacklistedIP) Then
                 SyncLock BlacklistedIPsObjLock
                     If (Not IP Is Nothing AndAlso IP <> "") Then
                         If (InStr(IP, ".") > 0) Then
@@ -533,15 +533,15 @@ Public Class SelravioSSL
 
         Dim TheListen As String = ""
         Dim ls As TcpListener = Nothing
-        Dim UseListner As Boolean = True
+        Dim UseListener As Boolean = True
 
         Port = ListenPort
 
         If (Not Port = 5040) And (Not Port = 5039) And (Not Port = 5041) Then
-            UseListner = False
+            UseListener = False
         End If
 
-        If (UseListner = False) Then
+        If (UseListener = False) Then
 
             Call DoLog("Creating object with parameter")
 
@@ -653,7 +653,7 @@ Public Class SelravioSSL
         If (_cert Is Nothing And NoSSL = False) Then
             Call DoLog("Stopped all because of missing certificate")
         Else
-            If (UseListner = False) Then
+            If (UseListener = False) Then
                 Err.Clear()
                 If (LocalHostOnly = True) Then
                     ls = New TcpListener(IPAddress.Loopback, Port)
@@ -676,7 +676,7 @@ Public Class SelravioSSL
                     If (Licenses > 0) Then _licensed = True
                 End If
 
-                If (UseListner = True And (Port = 5039 Or Port = 5040 Or Port = 5041)) Then
+                If (UseListener = True And (Port = 5039 Or Port = 5040 Or Port = 5041)) Then
                     LThread = New Thread(AddressOf StartAsync)
                     LThread.IsBackground = True : LThread.Priority = ThreadPriority.AboveNormal
                     LThread.Start()
@@ -892,7 +892,7 @@ Public Class SelravioSSL
             If Not IP = "" Then
                 If (InStr(IP, ".") > 0) Then
 
-                    If (DisconnectBlackistedIP) Then
+                    If (DisconnectBlacklistedIP) Then
                         SyncLock BlacklistedIPsObjLock
                             If (Not BlackListedIPs Is Nothing) Then
                                 If (BlackListedIPs.ContainsKey(IP) = False) Then
@@ -904,7 +904,7 @@ Public Class SelravioSSL
 
                     RaiseEvent Blocked_System(IP, SerialNumaber, TheStream, csocket)
 
-                    If (DisconnectBlackistedIP) Then
+                    If (DisconnectBlacklistedIP) Then
                         If (TheStream Is Nothing) Then
                         Else
                             TheStream.Flush()
@@ -2259,7 +2259,7 @@ outstanding:
             Dim CurrentSeconds As Long = 0
             Dim allowTxt As Boolean = True
 
-            Dim dalayedBuffer() As Byte = System.Text.Encoding.ASCII.GetBytes("0E0000000000cgAD83" & vbCr)
+            Dim delayedBuffer() As Byte = System.Text.Encoding.ASCII.GetBytes("0E0000000000cgAD83" & vbCr)
 
             Dim string2Classify As String = ""
 
@@ -2325,7 +2325,7 @@ outstanding:
                                                     If (Math.Abs(CurrentSeconds - LastSent2Midnight)) > 60 Then
 
                                                         NextProcessCount = 0
-                                                        loadByte = dalayedBuffer
+                                                        loadByte = delayedBuffer
                                                         Try
                                                             If (ClientSTR Is Nothing) Then
                                                             Else
@@ -2348,7 +2348,7 @@ outstanding:
                                                 If (NextProcessCount = -1) Then
                                                     'just began ReadTimeout
                                                     NextProcessCount = NextProcessCount + 1
-                                                    loadByte = dalayedBuffer
+                                                    loadByte = delayedBuffer
                                                     Try
                                                         If (ClientSTR Is Nothing) Then
                                                         Else
@@ -2370,7 +2370,7 @@ outstanding:
                                                         If (Math.Abs(CurrentSeconds - LastSent2Midnight)) > 60 Then
 
                                                             NextProcessCount = 0
-                                                            loadByte = dalayedBuffer
+                                                            loadByte = delayedBuffer
                                                             Try
                                                                 If (ClientSTR Is Nothing) Then
                                                                 Else
@@ -2415,7 +2415,7 @@ outstanding:
                                             If (Math.Abs(CurrentSeconds - LastSent2Midnight)) > 60 Then
 
                                                 NextProcessCount = 0
-                                                loadByte = dalayedBuffer
+                                                loadByte = delayedBuffer
                                                 Try
                                                     If (ClientSTR Is Nothing) Then
                                                     Else
@@ -2546,7 +2546,7 @@ outstanding:
                         If (SSLshared.NoActivityTimeOut < 1000) Then SSLshared.NoActivityTimeOut = 10 * 1000
 
 
-                        ' Noctivity Timeout Checker
+                        ' No-activity timeout checker
                         If (currentBufferTimeOut > SSLshared.NoActivityTimeOut) Then
 
                             Call Threading.Thread.Sleep(999)
@@ -2902,7 +2902,7 @@ outstanding:
                     If (SSLshared.NoActivityTimeOut < 1000) Then SSLshared.NoActivityTimeOut = 10 * 1000
 
 
-                    ' Noctivity Timeout Checker
+                    ' No-activity timeout checker
                     If (currentBufferTimeOut > SSLshared.NoActivityTimeOut) Then
 
                         Call Threading.Thread.Sleep(999)
@@ -3283,22 +3283,22 @@ outstanding:
         Private ReadOnly Property HTTPResponseCode(ByVal databuffer As String) As Long
             Get
                 On Error Resume Next
-                Dim HTTPCode2RteturnLNG As Long = 0
-                Dim HTTPCode2RteturnSTR As String = ""
+                Dim HTTPCode2ReturnLNG As Long = 0
+                Dim HTTPCode2ReturnSTR As String = ""
 
                 If (Left(LCase(databuffer), Len("http/")) = "http/") Then
                     If (InStr(databuffer, vbLf) > 0) Then databuffer = Split(databuffer, vbLf)(0)
                     If (InStr(databuffer, vbCr) > 0) Then databuffer = Split(databuffer, vbCr)(0)
-                    HTTPCode2RteturnSTR = Trim(Split(databuffer, " ")(1))
-                    If (HTTPCode2RteturnSTR.Length = 3) Then
+                    HTTPCode2ReturnSTR = Trim(Split(databuffer, " ")(1))
+                    If (HTTPCode2ReturnSTR.Length = 3) Then
                         Err.Clear()
-                        HTTPCode2RteturnLNG = HTTPCode2RteturnSTR
-                        If (Err.Number) Then Err.Clear() : HTTPCode2RteturnLNG = 0
+                        HTTPCode2ReturnLNG = HTTPCode2ReturnSTR
+                        If (Err.Number) Then Err.Clear() : HTTPCode2ReturnLNG = 0
                     End If
 
                 End If
                 Err.Clear()
-                Return HTTPCode2RteturnLNG
+                Return HTTPCode2ReturnLNG
             End Get
         End Property
         Private ReadOnly Property ContentLength(ByVal theBuffer As String) As Long
@@ -3310,7 +3310,7 @@ outstanding:
         Private ReadOnly Property ContentLength(ByVal theBuffer() As Char) As Long
             Get
                 Dim BufferText As String = New String(theBuffer)
-                Dim CrLf As String = Seperator(theBuffer)
+                Dim CrLf As String = Separator(theBuffer)
                 Dim Arr() As String = {}
                 Dim tv As String = ""
                 Dim cValue As Long = 0
@@ -3358,30 +3358,30 @@ outstanding:
             If (HeaderLength > 0) Then HeaderLength = HeaderLength + 3
             Return ContentLength(theBuffer)
         End Function
-        Private ReadOnly Property Seperator(ByVal theBuffer As String) As String
+        Private ReadOnly Property Separator(ByVal theBuffer As String) As String
             Get
                 On Error Resume Next
-                Return Seperator(theBuffer.ToCharArray)
+                Return Separator(theBuffer.ToCharArray)
             End Get
         End Property
-        Private ReadOnly Property Seperator(ByVal theBuffer() As Char) As String
+        Private ReadOnly Property Separator(ByVal theBuffer() As Char) As String
             Get
 
-                Dim SeperatorLF As Integer = 0
-                Dim SeperatorCR As Integer = 0
+                Dim SeparatorLF As Integer = 0
+                Dim SeparatorCR As Integer = 0
                 Dim BufferText As String = New String(theBuffer)
                 Dim tv As String = ""
 
-                SeperatorLF = InStr(BufferText, vbLf)
-                SeperatorCR = InStr(BufferText, vbCr)
-                If (SeperatorLF > 0 And SeperatorCR > 0) Then
-                    If (SeperatorLF + 1 = SeperatorCR) Then
+                SeparatorLF = InStr(BufferText, vbLf)
+                SeparatorCR = InStr(BufferText, vbCr)
+                If (SeparatorLF > 0 And SeparatorCR > 0) Then
+                    If (SeparatorLF + 1 = SeparatorCR) Then
                         tv = vbLf & vbCr
                     Else
-                        If (SeperatorLF = SeperatorCR + 1) Then
+                        If (SeparatorLF = SeparatorCR + 1) Then
                             tv = vbCr & vbLf
                         Else
-                            If (SeperatorLF < SeperatorCR) Then
+                            If (SeparatorLF < SeparatorCR) Then
                                 tv = vbLf
                             Else
                                 tv = vbCr
@@ -3389,9 +3389,9 @@ outstanding:
                         End If
                     End If
                 Else
-                    If (SeperatorLF > 0) Then
+                    If (SeparatorLF > 0) Then
                         tv = vbLf
-                    ElseIf (SeperatorCR > 0) Then
+                    ElseIf (SeparatorCR > 0) Then
                         tv = vbCr
                     End If
                 End If
@@ -3407,7 +3407,7 @@ outstanding:
             Dim BufferText As String = System.Text.ASCIIEncoding.ASCII.GetString(theBuffer)
             Dim HostEndPos As Integer = 0
             Dim tv As String = ""
-            Dim Seperator As String = ""
+            Dim Separator As String = ""
             Dim HostPos As Integer = 0
             Dim findHost As String = ""
             Dim newHost As String = ""
@@ -3424,9 +3424,9 @@ outstanding:
             If theBuffer.Length > 5 Then
                 If (Not _TargetHost = "") And (_TargetPort > 0) Then
                     If (InStr(LCase(BufferText), "host:") > 0) And (InStr(BufferText, vbLf) > 0 Or InStr(BufferText, vbCr) > 0) Then
-                        Seperator = Me.Seperator(BufferText)
-                        If Not Seperator = "" Then
-                            Arr = Split(BufferText, Seperator)
+                        Separator = Me.Separator(BufferText)
+                        If Not Separator = "" Then
+                            Arr = Split(BufferText, Separator)
                             Err.Clear()
                             If (Arr.Length > 0) Then
                                 For Each line In Arr
@@ -3457,12 +3457,12 @@ outstanding:
             If Not Trim(newHost) = "" Then
 
                 If Not Trim(findHost) = "" Then
-                    If Not Seperator = "" Then
+                    If Not Separator = "" Then
 
                         HostPos = PlainHelper.SearchByteArray(theBuffer, System.Text.Encoding.ASCII.GetBytes(findHost))
 
                         If (HostPos > 0) Then
-                            HostEndPos = PlainHelper.SearchByteArray(theBuffer, System.Text.Encoding.ASCII.GetBytes(Seperator), HostPos + 5)
+                            HostEndPos = PlainHelper.SearchByteArray(theBuffer, System.Text.Encoding.ASCII.GetBytes(Separator), HostPos + 5)
                             If (HostEndPos > 0 And HostEndPos > HostPos) Then
                                 Err.Clear()
                                 Array.Resize(preCut, HostPos)
