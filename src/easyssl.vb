@@ -74,7 +74,7 @@ Public Class EasySSL
         MainKey = "" : LC = 0
         Dim LocalHostOnly As Boolean, No_SSL As Boolean
         Dim PlainPort As Integer = 0, SSLPort As Integer = 0
-        Dim SSLBind As String = "", SSLCertificate As String = ""
+        Dim TargetHost As String = "", SSLCertificate As String = ""
 
         SSLEnabled = False : TMP = "" : LocalHostOnly = False : No_SSL = False
         For LC = 1 To 2
@@ -96,7 +96,7 @@ Public Class EasySSL
                             If Trim(SubKey) <> "" Then
                                 ' Reset every value so nothing read for the previous subkey
                                 ' carries over into this one.
-                                SSLPort = 0 : PlainPort = 0 : SSLBind = "" : SSLEnabled = False : SSLCertificate = "" : LocalHostOnly = False : No_SSL = False : TMP = ""
+                                SSLPort = 0 : PlainPort = 0 : TargetHost = "" : SSLEnabled = False : SSLCertificate = "" : LocalHostOnly = False : No_SSL = False : TMP = ""
                                 TMP = Trim(PlainHelperThreadSafe.RegistryRW_STR(MainKey & "\" & SubKey & "\NoSSL", True, False))
                                 If Trim(TMP) = "" Then
                                     PlainHelperThreadSafe.RegistryRW_STR(MainKey & "\" & SubKey & "\NoSSL", True, True) = CStr(0) : TMP = "0" : No_SSL = False
@@ -148,9 +148,9 @@ Public Class EasySSL
                                 TMP = ""
                                 TMP = Trim(PlainHelperThreadSafe.RegistryRW_STR(MainKey & "\" & SubKey & "\TargetHost", True, False))
                                 If TMP <> "" Then
-                                    SSLBind = TMP
+                                    TargetHost = TMP
                                 Else
-                                    ' SSLBind stays empty after writing "localhost", so the entry
+                                    ' TargetHost stays empty after writing "localhost", so the entry
                                     ' fails the check before AddNewConnection until settings are
                                     ' loaded again.
                                     PlainHelperThreadSafe.RegistryRW_STR(MainKey & "\" & SubKey & "\TargetHost", True, False) = "localhost"
@@ -233,7 +233,7 @@ Public Class EasySSL
                                 End If
                                 ' All four values must be usable, otherwise no tunnel is created
                                 ' for this subkey.
-                                If SSLEnabled And SSLPort > 0 And PlainPort > 0 And SSLBind <> "" Then Call Me.AddNewConnection(SSLPort, PlainPort, SSLBind, LocalHostOnly, SSLCertificate, No_SSL)
+                                If SSLEnabled And SSLPort > 0 And PlainPort > 0 And TargetHost <> "" Then Call Me.AddNewConnection(SSLPort, PlainPort, TargetHost, LocalHostOnly, SSLCertificate, No_SSL)
                             End If
                         Next
                     End If
