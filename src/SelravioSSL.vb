@@ -531,7 +531,7 @@ Public Class SelravioSSL
     Public Sub New(ByVal ListenPort As Integer, Optional ListenLocalHostOnly As Boolean = False, Optional TargetHost As String = "", Optional TargetPort As Integer = 0, Optional CertificateHashOrSerial As String = "", Optional NoSSL As Boolean = False, Optional ForcedNoActivityTimeoutSEC As Long = 0, Optional ForceBuffering As Boolean = False, Optional BufferEmptyChar As Byte = 13, Optional IPBlackList As Dictionary(Of String, String) = Nothing, Optional IPWhiteList As Dictionary(Of String, String) = Nothing, Optional SwallowTraffic As Boolean = False, Optional Intent As String = "")
         On Error Resume Next
 
-        Dim TheListen As String = ""
+        Dim SettingValue As String = ""
         Dim ls As TcpListener = Nothing
         Dim UseListener As Boolean = True
 
@@ -576,30 +576,30 @@ Public Class SelravioSSL
             If (SelravioSettings("ListenLocalHostOnly") = "1") Then LocalHostOnly = True
 
             If (TargetHost = "") Then
-                TheListen = SelravioSettings("Targethost")
-                If (TheListen = "localhost") Or (TheListen = "") Or (TheListen = "null") Then
+                SettingValue = SelravioSettings("Targethost")
+                If (SettingValue = "localhost") Or (SettingValue = "") Or (SettingValue = "null") Then
                     TargetHost = "localhost"
                     SelravioSettings("Targethost") = TargetHost
                 Else
-                    TargetHost = TheListen
+                    TargetHost = SettingValue
                 End If
-                TheListen = ""
+                SettingValue = ""
             End If
 
             If (TargetPort < 1) Then
-                TheListen = SelravioSettings("TargetPort")
-                If (TheListen = "80") Or (TheListen = "") Or (TheListen = "null") Then
+                SettingValue = SelravioSettings("TargetPort")
+                If (SettingValue = "80") Or (SettingValue = "") Or (SettingValue = "null") Then
                     TargetPort = 80
                     SelravioSettings("TargetPort", True) = CStr(TargetPort)
                 Else
-                    TargetPort = CInt(TheListen)
+                    TargetPort = CInt(SettingValue)
                 End If
-                TheListen = ""
+                SettingValue = ""
             End If
 
             If (ListenPort < 1) Then
-                TheListen = SelravioSettings("SSLPort")
-                If (TheListen = "443") Or (TheListen = "") Or (TheListen = "null") Or (TheListen = "0") Then
+                SettingValue = SelravioSettings("SSLPort")
+                If (SettingValue = "443") Or (SettingValue = "") Or (SettingValue = "null") Or (SettingValue = "0") Then
                     If (NoSSL = True And TargetPort > 0) Then
                         ListenPort = TargetPort
                         Port = TargetPort
@@ -610,11 +610,11 @@ Public Class SelravioSSL
 
                     SelravioSettings("SSLPort", True) = CStr(ListenPort)
                 Else
-                    ListenPort = CInt(TheListen)
+                    ListenPort = CInt(SettingValue)
                     Port = ListenPort
                 End If
 
-                TheListen = ""
+                SettingValue = ""
             End If
 
             If (Trim(TargetHost) = "" Or Trim(TargetHost) = "null") Then TargetHost = "localhost"
