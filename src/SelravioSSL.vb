@@ -103,7 +103,7 @@ Public Class SelravioSSL
     Private connectionWaitHandle As New AutoResetEvent(False)
 
     Private StopAsyncLoop As Boolean = False
-    Private DisconnectBlacklistedIP As Boolean = False
+    Private DisconnectBlackistedIP As Boolean = False
 
     Private BlackListedIPs As New Dictionary(Of String, String)
     Private BlacklistedIPsObjLock As New Object
@@ -195,7 +195,7 @@ Public Class SelravioSSL
             IPEndPoint = client.Client.RemoteEndPoint
             IP = IPEndPoint.Address.ToString()
 
-            If (DisconnectBlacklistedIP) Then
+            If (DisconnectBlackistedIP) Then
                 SyncLock BlacklistedIPsObjLock
                     If (Not IP Is Nothing AndAlso IP <> "") Then
                         If (InStr(IP, ".") > 0) Then
@@ -892,7 +892,7 @@ Public Class SelravioSSL
             If Not IP = "" Then
                 If (InStr(IP, ".") > 0) Then
 
-                    If (DisconnectBlacklistedIP) Then
+                    If (DisconnectBlackistedIP) Then
                         SyncLock BlacklistedIPsObjLock
                             If (Not BlackListedIPs Is Nothing) Then
                                 If (BlackListedIPs.ContainsKey(IP) = False) Then
@@ -904,7 +904,7 @@ Public Class SelravioSSL
 
                     RaiseEvent Blocked_System(IP, SerialNumaber, TheStream, csocket)
 
-                    If (DisconnectBlacklistedIP) Then
+                    If (DisconnectBlackistedIP) Then
                         If (TheStream Is Nothing) Then
                         Else
                             TheStream.Flush()
